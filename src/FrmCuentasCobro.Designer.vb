@@ -1,0 +1,6 @@
+Partial Class FrmCuentasCobro
+    Inherits System.Windows.Forms.Form
+
+    Private ReadOnly dgv As New DataGridView
+
+End Class
