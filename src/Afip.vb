@@ -105,7 +105,7 @@ Public Module Afip
 
     Public Function Esc(s As String) As String
         ' Nothing becomes "".
-        Return Security.SecurityElement.Escape(If(s, ""))
+        Return System.Security.SecurityElement.Escape(If(s, ""))
     End Function
 
     Public Sub Log(texto As String)

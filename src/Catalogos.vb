@@ -164,3 +164,13 @@ Public Module Catalogos
         Return d.Substring(0, 2) & "-" & d.Substring(2, 8) & "-" & d.Substring(10, 1)
     End Function
 End Module
+
+''' <summary>Códigos de comprobante de ARCA.</summary>
+Public Enum Cbte
+    FacturaA = 1
+    CreditoA = 3
+    FacturaB = 6
+    CreditoB = 8
+    FacturaC = 11
+    CreditoC = 13
+End Enum

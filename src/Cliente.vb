@@ -38,19 +38,25 @@ Public Class Cliente
         Return New Date() {primerDia, primerDia.AddMonths(meses).AddDays(-1)}
     End Function
 
-    ''' <summary>Periodo siguiente, avanzando la misma cantidad de meses de frecuencia.</summary>
+    ''' <summary>Siguiente período a facturar, avanzando la frecuencia desde (desde, hasta).</summary>
     Public Shared Function SiguientePeriodo(desde As Date, hasta As Date, meses As Integer) As Date()
-        meses = Math.Max(1, meses)
-        Return New Date() {SumarMeses(desde, meses), SumarMeses(hasta, meses)}
-    End Function
-
-    Private Shared Function SumarMeses(d As Date, meses As Integer) As Date
-        ' AddMonths clamps the day, so month-end anchors are restored by hand: the 28th of a
-        ' 28-day month plus one month gives the 31st of a 31-day month, not the 28th.
-        Dim esFinDeMes As Boolean = d.Day = Date.DaysInMonth(d.Year, d.Month)
-        Dim r As Date = d.AddMonths(meses)
-        If esFinDeMes Then r = New Date(r.Year, r.Month, Date.DaysInMonth(r.Year, r.Month))
-        Return r
+        ' Frequencies below 1 count as one month, so a zero or negative Frecuencia still moves the
+        ' period forward.
+        Dim n As Integer = If(meses < 1, 1, meses)
+        'Se avanza manteniendo el largo del período: desde +meses, hasta +meses.
+        'Si "hasta" es el último día de su mes, el nuevo "hasta" también se lleva al último día
+        'del mes, para no arrastrar la derivación de meses cortos.
+        Dim diasMes As Integer = DateTime.DaysInMonth(hasta.Year, hasta.Month)
+        ' desde is never snapped; AddMonths only clamps it, so a desde on the 31st with n = 1 can
+        ' land on the 30th.
+        Dim nuevoDesde As Date = desde.AddMonths(n)
+        Dim nuevoHasta As Date = hasta.AddMonths(n)
+        ' Snap to the month's end only when the old hasta was its month's last day. Example: a
+        ' hasta on the 30th of a 30-day month with n = 1 lands on the 30th of a 31-day month and
+        ' becomes the 31st. Without this, a period ending on a short month's last day would keep
+        ' the earlier day from then on.
+        If hasta.Day = diasMes Then nuevoHasta = New Date(nuevoHasta.Year, nuevoHasta.Month, DateTime.DaysInMonth(nuevoHasta.Year, nuevoHasta.Month))
+        Return New Date() {nuevoDesde, nuevoHasta}
     End Function
 
     Public ReadOnly Property DomicilioCompleto As String

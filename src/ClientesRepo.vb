@@ -123,4 +123,8 @@ Public Module ClientesRepo
         Db.Ejecutar("UPDATE Clientes SET Activo = 0 WHERE Id = @id", Db.P("@id", id))
     End Sub
 
+    Public Sub Eliminar(id As Integer)
+        Db.Ejecutar("DELETE FROM Clientes WHERE Id = @id", Db.P("@id", id))
+    End Sub
+
 End Module

@@ -235,7 +235,7 @@ Public Class FrmConfiguracion
         tbl.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0))
 
         ' Sections without Personalizado must have Campos set; a null list throws here.
-        For Each c In s.Campos
+        For Each c As Campo In s.Campos
             ' Notes have an empty Clave and never enter _controles, so Volcar never writes an
             ' empty key.
             If c.Tipo = "nota" Then

@@ -123,7 +123,7 @@ Public Class Padron
         End If
         For Each ec In {"errorConstancia", "errorRegimenGeneral", "errorMonotributo"}
             For Each bloque In Afip.Elementos(p, ec)
-                For Each err In Afip.Elementos(bloque, "error")
+                For Each err As XElement In Afip.Elementos(bloque, "error")
                     If err.Value.Trim <> "" Then avisos.Add(Limpiar(err.Value))
                 Next
             Next

@@ -1,3 +1,4 @@
+Imports PdfSharp
 Imports PdfSharp.Drawing
 Imports PdfSharp.Pdf
 Imports QRCoder
@@ -51,7 +52,7 @@ Public Class PdfFactura
         Dim pdf As New PdfFactura(f, cfg)
         pdf.Construir()
         ' The target folder is created first so Save does not fail on a new path.
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ruta))
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(ruta))
         ' Save overwrites an existing file at this path.
         pdf._doc.Save(ruta)
     End Sub
@@ -282,7 +283,7 @@ Public Class PdfFactura
         ' comercial (wrap, grande) + bloque fijo del emisor.
         Dim xL = 38.0, yL = 54.0
         Dim logo = _cfg.Obtener("LogoPath", "")
-        If logo <> "" AndAlso IO.File.Exists(logo) Then
+        If logo <> "" AndAlso System.IO.File.Exists(logo) Then
             Using img = XImage.FromFile(logo)
                 ' The logo is scaled to fit 170 by 48 keeping its aspect, e.g. 340 by 48 gives a
                 ' factor of 0.5 and draws 170 by 24.
@@ -438,7 +439,7 @@ Public Class PdfFactura
     Private Sub PieCae()
         Dim y As Double = 716
         ' A GUID name keeps concurrent generations from sharing the temporary image.
-        Dim qrTmp = IO.Path.Combine(IO.Path.GetTempPath(), "qr_" & Guid.NewGuid().ToString("N") & ".png")
+        Dim qrTmp = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "qr_" & Guid.NewGuid().ToString("N") & ".png")
         Try
             Using bmp = GenerarQr()
                 bmp.Save(qrTmp, ImageFormat.Png)
@@ -448,7 +449,7 @@ Public Class PdfFactura
             End Using
         Finally
             Try
-                IO.File.Delete(qrTmp)
+                System.IO.File.Delete(qrTmp)
             Catch
             End Try
         End Try

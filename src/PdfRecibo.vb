@@ -57,7 +57,7 @@ Public Class PdfRecibo
         End Using
         ' Creates the month folder when it does not exist yet, so Save has a directory to write
         ' into.
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(ruta))
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(ruta))
         doc.Save(ruta)
     End Sub
 
@@ -108,7 +108,7 @@ Public Class PdfRecibo
 
         Dim ex As Double = 48 : Dim yE As Double = yCab + 10
         Dim logo As String = _cfg.Obtener("LogoPath", "")
-        If logo <> "" AndAlso IO.File.Exists(logo) Then
+        If logo <> "" AndAlso System.IO.File.Exists(logo) Then
             Try
                 Using img As XImage = XImage.FromFile(logo)
                     ' Fits the logo inside 150 x 40 points keeping its proportions. For example,

@@ -12,6 +12,7 @@ Public Module Program
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
         AddHandler Application.ThreadException, Sub(s, e) MostrarError(e.Exception)
+        FuentesPdf.Registrar()
 
         'Antes de levantar la ventana, nos aseguramos de que la base exista y esté actualizada.
         If Not PrepararBase() Then Exit Sub
@@ -43,7 +44,8 @@ Public Module Program
             InstaladorBase.Verificar()
             Return True
         Catch ex As SqlClient.SqlException When ex.Number = -1 OrElse ex.Number = 2 OrElse
-                                                 ex.Number = 53 OrElse ex.Number = -1983577832
+                                                 ex.Number = 53 OrElse ex.Number = -1983577832 OrElse
+                                                 ex.Number = 0 ' cliente administrado de Mono: "SNI_ERROR_40", sin número
             espera.Close()
             MessageBox.Show(
                 "No se pudo conectar con SQL Server." & vbCrLf & vbCrLf &
