@@ -55,7 +55,7 @@ Public Module Actualizador
     'Sin descargar nada grande: GET del instalador y leemos fecha y tamaño de los headers.
     Private Function Consultar() As InfoArchivo
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-        For Each u In {UrlInstalador}
+        For Each u In {Afip.UrlServicio(UrlInstalador)}
             Try
                 Dim wr = CType(WebRequest.Create(u), HttpWebRequest)
                 wr.Method = "GET"

@@ -25,6 +25,7 @@ Public Module Afip
 
     ''' <summary>Envía un envelope SOAP y devuelve la respuesta parseada.</summary>
     Public Function EnviarSoap(url As String, soapAction As String, envelope As String) As XDocument
+        url = UrlServicio(url)
         ' This setting is process-wide and applies to every other HttpWebRequest too.
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
         ' Logged before sending, with credentials masked.
@@ -69,6 +70,16 @@ Public Module Afip
         Log("RESPONSE" & vbCrLf & OcultarCredenciales(resp))
         ' A non-XML success body throws here, after being logged.
         Return XDocument.Parse(resp)
+    End Function
+
+    ''' <summary>
+    ''' Si appSettings (App.config) tiene una clave con el host de la URL, p. ej. "wsaa.afip.gov.ar",
+    ''' devuelve la URL con esa dirección base en lugar de esquema, host y puerto; si no, la URL tal cual.
+    ''' </summary>
+    Public Function UrlServicio(url As String) As String
+        Dim u As New Uri(url)
+        Dim base = System.Configuration.ConfigurationManager.AppSettings(u.Host)
+        Return If(String.IsNullOrEmpty(base), url, base.TrimEnd("/"c) & u.PathAndQuery)
     End Function
 
     ''' <summary>Toma el texto del primer descendiente con ese nombre local.</summary>

@@ -420,6 +420,8 @@ Public Class FrmConfiguracion
         End Using
         ' The grid is reloaded whenever the wizard closes, whatever its result.
         CargarEmisores()
+        ' El asistente guarda el pedido de certificado en la configuración: se recarga para no pisarlo al guardar.
+        _cfg = Configuracion.Cargar()
     End Sub
 
     Private Sub BajaEmisor()

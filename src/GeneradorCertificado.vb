@@ -147,7 +147,7 @@ Public Module GeneradorCertificado
                 Throw New Exception("Este certificado no corresponde al pedido generado en PelbeNia." & vbCrLf & "Asegurate de haber subido a ARCA el archivo .csr que generó este asistente y de descargar el certificado de ese alias.")
             End If
             ' Without the private key attached, Export would produce a .pfx without a key.
-            certificado.PrivateKey = clave
+            certificado = certificado.CopyWithPrivateKey(clave)
 
             ' Each 16-byte GUID encodes to 24 Base64 characters, so the password is 48 characters
             ' long. It is stored in the configuration because nobody types it.

@@ -261,7 +261,7 @@ Public Module Licencia
         Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
         Using wc As New WebClient()
             wc.Headers.Add(HttpRequestHeader.UserAgent, "PelbeNia/" & Ui.Version)
-            Dim respuesta As Byte() = wc.UploadValues(UrlServidor & ruta, "POST", valores)
+            Dim respuesta As Byte() = wc.UploadValues(Afip.UrlServicio(UrlServidor & ruta), "POST", valores)
             ' Line endings are normalized, so CRLF and LF responses split the same way.
             Return Encoding.UTF8.GetString(respuesta).Replace(vbCr, "").Split(ControlChars.Lf)
         End Using

@@ -111,7 +111,7 @@ Public Module MailService
         Try
             Using wc As New WebClient()
                 wc.Headers.Add(HttpRequestHeader.UserAgent, "PelbeNia/" & Ui.Version)
-                Dim bytes As Byte() = wc.UploadValues("https://facturador-centro.example" & ruta, "POST", valores)
+                Dim bytes As Byte() = wc.UploadValues(Afip.UrlServicio("https://facturador-centro.example" & ruta), "POST", valores)
                 Return Encoding.UTF8.GetString(bytes).Replace(vbCr, "").Split(ControlChars.Lf)
             End Using
         Catch ex As Net.WebException
