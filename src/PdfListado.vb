@@ -98,7 +98,7 @@ Public Module PdfListado
         Dim variosEmisores = filas.Select(Function(f) f.EmisorId).Distinct().Count() > 1
         For Each f In filas
             If y > LIMITE Then nuevaHoja()
-            If variosEmisores AndAlso NombreEmisor(f) <> emisorActual Then
+            If variosEmisores AndAlso (emisorActual Is Nothing OrElse NombreEmisor(f) <> emisorActual) Then
                 emisorActual = NombreEmisor(f)
                 y += 3 : texto(If(emisorActual = "", "(sin emisor)", emisorActual), fNegrita, M, ANCHO, XStringAlignment.Near, XBrushes.Black) : y += 13
             End If
