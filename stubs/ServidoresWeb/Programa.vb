@@ -1,4 +1,4 @@
-' Stand-in de desarrollo: programa HTTPS que reemplaza en esta máquina a los servidores web de afuera (ARCA: WSAA, WSFE, padrón), ruteado por path.
+' Stand-in de desarrollo: programa HTTPS que reemplaza en esta máquina a los servidores web de afuera (ARCA: WSAA, WSFE, padrón; licencias, correo y descargas del fabricante), ruteado por path.
 Imports System.IO
 Imports System.Text
 Imports System.Xml.Linq
@@ -55,6 +55,10 @@ Public Module Programa
     End Function
 
     Private Async Function Atender(ctx As HttpContext) As Task
+        If ctx.Request.Method = "GET" AndAlso ctx.Request.Path.Value = "/instalador.exe" Then
+            Await Descargas.Atender(ctx)
+            Return
+        End If
         Dim cuerpo As String
         Using sr As New StreamReader(ctx.Request.Body, Encoding.UTF8)
             cuerpo = Await sr.ReadToEndAsync()
@@ -79,6 +83,9 @@ Public Module Programa
                 Case "/ws/services/LoginCms" : Return Wsaa.Atender(cuerpo)
                 Case "/wsfev1/service.asmx" : Return Wsfe.Atender(cuerpo)
                 Case "/sr-padron/webservices/personaServiceA5" : Return Padron.Atender(cuerpo)
+                Case "/api/activar.php", "/api/validar.php", "/api/prueba.php", "/api/cuits.php" : Return Licencias.Atender(ruta, cuerpo)
+                Case "/api/mail_registrar.php" : Return Correo.Registrar(cuerpo)
+                Case "/api/mail_enviar.php" : Return Correo.Enviar(cuerpo)
             End Select
         End If
         Return New Respuesta(404, "text/plain; charset=utf-8", "No existe " & metodo & " " & ruta)
