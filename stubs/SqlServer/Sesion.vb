@@ -5,7 +5,7 @@ Imports System.Text
 Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
 
-Public Class Sesion
+Partial Public Class Sesion
     Implements ICatalogo
 
     Private Shared ReadOnly FormatoFecha As String = "yyyy-MM-dd HH:mm:ss.fff"
@@ -27,7 +27,7 @@ Public Class Sesion
     End Function
 
     ''' <summary>Abre un archivo de base con lo que el T-SQL traducido necesita: intercalación TSQL
-    ''' (sin distinguir mayúsculas), LIKE sin distinguir mayúsculas y RIGHT.</summary>
+    ''' (sin distinguir mayúsculas), LIKE sin distinguir mayúsculas, RIGHT y ROUND decimal.</summary>
     Public Shared Function Conectar(ruta As String) As SqliteConnection
         Dim cn As New SqliteConnection($"Data Source={ruta};Pooling=False;Default Timeout=30")
         cn.Open()
@@ -40,6 +40,12 @@ Public Class Sesion
                 If s Is Nothing OrElse TypeOf s Is DBNull OrElse n Is Nothing OrElse TypeOf n Is DBNull Then Return Nothing
                 Dim t = Convert.ToString(s, CultureInfo.InvariantCulture), k = CInt(Convert.ToInt64(n))
                 Return If(k <= 0, "", If(k >= t.Length, t, t.Substring(t.Length - k)))
+            End Function, True)
+        ' ROUND como en SQL Server con decimales: exacto (49,995 → 50,00), no en punto flotante.
+        cn.CreateFunction(Of Object, Object, Object)("round",
+            Function(v, d)
+                If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
+                Return CDbl(Math.Round(Convert.ToDecimal(v, CultureInfo.InvariantCulture), CInt(Convert.ToInt64(d)), MidpointRounding.AwayFromZero))
             End Function, True)
         Return cn
     End Function
@@ -73,6 +79,7 @@ Public Class Sesion
     '── Ciclo de la conexión ─────────────────────────────────────────────────────────────
 
     Public Sub Atender()
+        SyncLock _abiertas : _abiertas.Add(Me) : End SyncLock
         Try
             Do
                 Dim m = Paquetes.Leer(_red)
@@ -96,11 +103,12 @@ Public Class Sesion
                 Paquetes.Escribir(_red, r.Datos())
                 Desadjuntar()
             Loop
-        Catch ex As IOException
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
         Catch ex As Exception
             Console.Error.WriteLine("Conexión cerrada por un error: " & ex.ToString())
         Finally
             _cn?.Dispose()
+            Terminar()
         End Try
     End Sub
 
@@ -109,6 +117,11 @@ Public Class Sesion
         If base = "" Then base = "master"
         If Not File.Exists(Ruta(base)) Then
             r.ErrorSql(4060, 11, $"Cannot open database ""{base}"" requested by the login. The login failed.")
+            r.Done(&HFD, 2, 0, 0)
+            Return
+        End If
+        If OcupadaPorOtra(base) Then
+            r.ErrorSql(924, 14, $"Database '{base}' is already open and can only have one user at a time.")
             r.Done(&HFD, 2, 0, 0)
             Return
         End If
@@ -216,7 +229,10 @@ Public Class Sesion
         Catch ex As Exception
             Dim e = AErrorSql(ex)
             Console.Error.WriteLine($"Error {e.Numero}: {e.Message}{vbLf}  en: {sql.Trim()}")
-            r.ErrorSql(e.Numero, e.Clase, e.Message)
+            While e IsNot Nothing
+                r.ErrorSql(e.Numero, e.Clase, e.Message)
+                e = e.Otro
+            End While
             r.Done(fin, 2, 0, 0)
         End Try
     End Sub
@@ -241,6 +257,7 @@ Public Class Sesion
         Select Case L(0).Texto.ToUpperInvariant()
             Case "USE"
                 If Not File.Exists(Ruta(nombre(1))) Then Throw New ErrorSql(911, $"Database '{nombre(1)}' does not exist. Make sure that the name is entered correctly.")
+                If OcupadaPorOtra(nombre(1)) Then Throw New ErrorSql(924, $"Database '{nombre(1)}' is already open and can only have one user at a time.", 14)
                 Dim anterior = _base
                 Abrir(nombre(1))
                 r.EnvTexto(1, nombre(1), anterior)
@@ -258,6 +275,7 @@ Public Class Sesion
                 End If
                 r.Done(hecho, 1, 0, 0)
             Case "ALTER"
+                If L(1).Es("DATABASE") Then AlterarBase(L) : r.Done(hecho, 0, 0, 0) : Return
                 For Each q In tr.AlterarTabla(L) : Sqlite(q) : Next
                 _tipos.Clear()
                 r.Done(hecho, 1, 0, 0)
@@ -268,6 +286,16 @@ Public Class Sesion
                     total += Correr(t2.Sql(parte), t2, pars, Nothing).Afectadas
                 Next
                 r.Done(hecho, &H11, &HC5, total)
+            Case "BACKUP"
+                Respaldar(L, pars)
+                r.Done(hecho, 0, 0, 0)
+            Case "RESTORE"
+                If L(1).Es("FILELISTONLY") Then
+                    r.Done(hecho, &H11, &HC1, ListarArchivos(L, pars, r))
+                Else
+                    Restaurar(L, pars)
+                    r.Done(hecho, 0, 0, 0)
+                End If
             Case "BEGIN", "COMMIT", "ROLLBACK"
                 Sqlite(If(L(0).Es("BEGIN"), "BEGIN", L(0).Texto.ToUpperInvariant()))
             Case "THROW"

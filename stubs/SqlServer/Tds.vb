@@ -323,6 +323,8 @@ End Class
 Public Class ErrorSql
     Inherits Exception
     Public ReadOnly Numero As Integer, Clase As Integer
+    ''' <summary>Error que lo sigue en la misma respuesta (p. ej. 3013 después de 3201).</summary>
+    Public Otro As ErrorSql
     Public Sub New(numero As Integer, mensaje As String, Optional clase As Integer = 16)
         MyBase.New(mensaje)
         Me.Numero = numero : Me.Clase = clase

@@ -41,6 +41,8 @@ Public Interface ICatalogo
     Function LargoColumna(tabla As String, columna As String) As Object
     Function Esquema(baseDatos As String) As String
     Function TiposColumnas(esquema As String, tabla As String) As Dictionary(Of String, String)
+    ''' <summary>Filas de sys.master_files: database_id, file_id, type, name, physical_name.</summary>
+    Function Archivos() As List(Of Object())
 End Interface
 
 Public Class Traductor
@@ -178,6 +180,7 @@ Public Class Traductor
                         vioSelect = True
                     Case "INSERT", "UPDATE", "DELETE" : sigue = tipo = "MERGE"
                     Case "SET" : sigue = tipo = "UPDATE" OrElse tipo = "MERGE" OrElse tipo = "ALTER"
+                    Case "ROLLBACK" : sigue = L(i - 1).Es("WITH")          ' ALTER DATABASE ... WITH ROLLBACK IMMEDIATE
                     Case Else : sigue = False
                 End Select
                 If Not sigue Then Exit While
@@ -393,6 +396,10 @@ Public Class Traductor
             Return If(esquema = "main", "", Q(esquema) & ".") & qq(partes(partes.Count - 1))
         End If
         If partes.Count = 2 AndAlso partes(0).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then Return qq(partes(1))
+        If partes.Count = 2 AndAlso partes(0).Equals("sys", StringComparison.OrdinalIgnoreCase) AndAlso partes(1).Equals("master_files", StringComparison.OrdinalIgnoreCase) Then
+            Dim txt = Function(v As Object) "'" & CStr(v).Replace("'", "''") & "'"
+            Return "(" & String.Join(" UNION ALL ", _cat.Archivos().Select(Function(f) $"SELECT {f(0)} AS database_id, {f(1)} AS file_id, {f(2)} AS type, {txt(f(3))} AS name, {txt(f(4))} AS physical_name")) & ")"
+        End If
         Return String.Join(".", partes.Select(qq))
     End Function
 
