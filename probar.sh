@@ -10,7 +10,7 @@ for puerto in 11433 18443 12525; do
   escuchando $puerto && { echo "El puerto $puerto ya está en uso: los tests levantan ahí sus propios stand-ins."; exit 1; }
 done
 PRUEBA="$(mktemp -d /tmp/pelbenia-tests.XXXXXX)"
-detener() { kill $(cat "$PRUEBA/sql/pid" "$PRUEBA/web/pid" "$PRUEBA/smtp.pid" 2>/dev/null) 2>/dev/null; }
+detener() { kill $(cat "$PRUEBA/sql/pid" "$PRUEBA/web/pid" "$PRUEBA/smtp.pid" 2>/dev/null) 2>/dev/null; rm -rf "$PRUEBA"; }
 trap detener EXIT
 levantar 11433 "$PRUEBA/sql" "$SQL_DLL" "$PRUEBA/sql.log"
 levantar 18443 "$PRUEBA/web" "$WEB_DLL" "$PRUEBA/web.log"

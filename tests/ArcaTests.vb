@@ -120,7 +120,6 @@ Public Class ArcaTests
     Implements IClassFixture(Of ArcaFixture)
 
     Private ReadOnly _arca As ArcaFixture
-    Private Shared ReadOnly Azar As New Random()
 
     ''' <summary>La base ya la creó BaseDatosFixture (la de la colección); ArcaFixture dejó el emisor con su certificado.</summary>
     Public Sub New(base As BaseDatosFixture, arca As ArcaFixture)
@@ -128,21 +127,6 @@ Public Class ArcaTests
     End Sub
 
     ' ───────────────────────────── Ayudas ─────────────────────────────
-
-    Private Shared Function Unico() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Function CuitNuevo() As Long
-        SyncLock Azar
-            Do
-                Dim base = 20000000000L + CLng(Azar.Next(10000000, 100000000)) * 10L
-                For d = 0 To 9
-                    If Catalogos.CuitValido(base + d) Then Return base + d
-                Next
-            Loop
-        End SyncLock
-    End Function
 
     Private Shared Function Concepto(desc As String, precio As Decimal, Optional mensual As Boolean = True) As ClienteItem
         Return New ClienteItem With {.Descripcion = desc, .Cantidad = 1, .PrecioUnitario = precio, .AlicuotaIva = 21, .Mensual = mensual}
@@ -336,7 +320,7 @@ Public Class ArcaTests
 
     <Fact>
     Public Sub Certificado_PedidoYCargaDelCrtDeArca()
-        Dim carpeta = Path.Combine(_arca.Carpeta, Unico())
+        Dim carpeta = Path.Combine(_arca.Carpeta, BaseDatosTests.Unico())
         Dim pedido = GeneradorCertificado.GenerarPedido(ArcaFixture.CuitEmisor, "SERVICIOS DEL SUR S.A.", " pruebas ", carpeta)
         Assert.Equal(Path.Combine(carpeta, "pelbenia_30712345671_pruebas.csr"), pedido.RutaCsr)
         Assert.StartsWith("-----BEGIN RSA PRIVATE KEY-----", File.ReadAllText(pedido.RutaClave))
@@ -356,7 +340,7 @@ Public Class ArcaTests
 
     <Fact>
     Public Sub Certificado_DatosInvalidosArchivoQueNoEsCertificadoYCrtDeOtraClave()
-        Dim carpeta = Path.Combine(_arca.Carpeta, Unico())
+        Dim carpeta = Path.Combine(_arca.Carpeta, BaseDatosTests.Unico())
         Dim pedir = Function(cuit As Long, empresa As String, aliasCert As String) Assert.Throws(Of Exception)(
             Sub() GeneradorCertificado.GenerarPedido(cuit, empresa, aliasCert, carpeta)).Message
         Assert.Equal("El CUIT no es válido.", pedir(30712345670, "SERVICIOS DEL SUR S.A.", "pruebas"))
@@ -382,8 +366,8 @@ Public Class ArcaTests
     ''' </summary>
     <Fact>
     Public Sub Emision_ArmaValidaNumeraInsertaAutorizaGuardaAvanzaBorraEventualesYHacePdf()
-        Dim u = Unico()
-        Dim cli As New Cliente With {.RazonSocial = "Emisión " & u, .TipoDoc = 80, .NroDoc = CuitNuevo(), .CondicionIva = 1, .Email = "e@ejemplo.com"}
+        Dim u = BaseDatosTests.Unico()
+        Dim cli As New Cliente With {.RazonSocial = "Emisión " & u, .TipoDoc = 80, .NroDoc = BaseDatosTests.CuitNuevo(), .CondicionIva = 1, .Email = "e@ejemplo.com"}
         ClientesRepo.Guardar(cli)
         For Each it In {Concepto("Abono mensual", 1000), Concepto("Instalación", 500, mensual:=False)}
             it.ClienteId = cli.Id

@@ -50,12 +50,12 @@ Public Class BaseDatosTests
 
     ' ───────────────────────────── Ayudas ─────────────────────────────
 
-    Private Shared Function Unico() As String
+    Friend Shared Function Unico() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     ''' <summary>Un CUIT al azar con dígito verificador válido según el programa.</summary>
-    Private Shared Function CuitNuevo() As Long
+    Friend Shared Function CuitNuevo() As Long
         SyncLock Azar
             Do
                 Dim base = 20000000000L + CLng(Azar.Next(10000000, 100000000)) * 10L
