@@ -19,6 +19,9 @@ confiar "$PRUEBA/web/cert.pem" "${XDG_DATA_HOME:-$HOME/.local/share}/PelbeNia-st
 # Modo SMTP del correo: un servidor SMTP real (aiosmtpd) que escribe cada mensaje en su log.
 /usr/bin/python3 -u -m aiosmtpd -n -l localhost:12525 > "$PRUEBA/smtp.log" 2>&1 &
 echo $! > "$PRUEBA/smtp.pid"
+# Los archivos temporales de los tests (PDF, pedidos de certificado) quedan en la carpeta de la corrida.
+mkdir -p "$PRUEBA/tmp"
+export TMPDIR="$PRUEBA/tmp"
 export SERVIDORESWEB_DLL="$WEB_DLL" SERVIDORESWEB_DATOS="$PRUEBA/web" SMTP_LOG="$PRUEBA/smtp.log"
 dotnet test tests/FacturadorArca.Tests.vbproj 2>&1 | tee "$PRUEBA/test.log"
 rc=${PIPESTATUS[0]}
