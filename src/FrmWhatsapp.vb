@@ -94,9 +94,9 @@ Public Class FrmWhatsapp
         Dim fila = t.RowCount
         t.RowCount += 1
         t.RowStyles.Add(New RowStyle(SizeType.AutoSize))
-        ' Controls with a fixed size are anchored left and right so they stretch across the single
-        ' column.
-        If Not c.AutoSize Then c.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
+        ' Controls with a fixed size, and the text boxes (AutoSize only fixes their height), are
+        ' anchored left and right so they stretch across the single column.
+        If Not c.AutoSize OrElse TypeOf c Is TextBox Then c.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
         t.Controls.Add(c, 0, fila)
     End Sub
 

@@ -431,7 +431,10 @@ Public Class Traductor
         Dim A = Function(k As Integer) Emitir(args(k))
         Dim campo = Function(formato As String) $"CAST(strftime('{formato}', {A(0)}) AS INTEGER)"
         Select Case nombre.ToUpperInvariant()
-            Case "ISNULL" : Return $"IFNULL({A(0)}, {A(1)})"
+            Case "ISNULL"
+                ' ISNULL(SUM(importe), 0) es decimal en SQL Server aunque no haya filas: el 0 va como 0.0.
+                Dim cero = If(A(1) = "0" AndAlso RegularExpressions.Regex.IsMatch(A(0), "^\s*SUM\s*\(", RegularExpressions.RegexOptions.IgnoreCase), "0.0", A(1))
+                Return $"IFNULL({A(0)}, {cero})"
             Case "GETDATE", "SYSDATETIME" : Return Ahora
             Case "YEAR" : Return campo("%Y")
             Case "MONTH" : Return campo("%m")
