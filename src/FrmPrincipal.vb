@@ -190,6 +190,7 @@ Public Class FrmPrincipal
             Using f As New FrmAsistenteArca(0)
                 f.ShowDialog(Me)
             End Using
+            ActualizarEstado()
         Catch ex As Exception
             Ui.MostrarError(ex)
         End Try
