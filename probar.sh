@@ -23,7 +23,8 @@ echo $! > "$PRUEBA/smtp.pid"
 mkdir -p "$PRUEBA/tmp"
 export TMPDIR="$PRUEBA/tmp"
 export SERVIDORESWEB_DLL="$WEB_DLL" SERVIDORESWEB_DATOS="$PRUEBA/web" SMTP_LOG="$PRUEBA/smtp.log"
-dotnet test tests/FacturadorArca.Tests.vbproj 2>&1 | tee "$PRUEBA/test.log"
+# El test del gráfico del tablero dibuja un control de WinForms: necesita pantalla (Xvfb).
+xvfb-run -a dotnet test tests/FacturadorArca.Tests.vbproj 2>&1 | tee "$PRUEBA/test.log"
 rc=${PIPESTATUS[0]}
 # Resumen en una línea: "N passed, N failed".
 sed -nE 's/.*(Passed|Failed)! +- +Failed: +([0-9]+), +Passed: +([0-9]+).*/\3 passed, \2 failed/p' "$PRUEBA/test.log" | tail -n 1

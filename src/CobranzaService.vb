@@ -15,14 +15,14 @@ Public Module CobranzaService
         "{empresa}"
 
     ''' <summary>
-    ''' Invoice total minus approved invoices linked through FacturaAsociadaId, minus non-voided
+    ''' Invoice total minus approved credit notes linked through FacturaAsociadaId, minus non-voided
     ''' payments with Id up to this one. Later payments are left out, so a reprinted receipt keeps
     ''' the balance as of this payment. For example, total 1000, linked 100, and payments Id 5 = 300
     ''' and Id 7 = 200 give 600 for payment 5.
     ''' </summary>
     Private Function SaldoDespues(c As Cobro) As Decimal
         Return CDec(Db.Escalar("SELECT f.Total
-      - (SELECT ISNULL(SUM(n.Total), 0) FROM Facturas n WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada')
+      - (SELECT ISNULL(SUM(n.Total), 0) FROM Facturas n WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada' AND n.TipoCbte IN (3,8,13))
       - (SELECT ISNULL(SUM(x.Importe), 0) FROM Cobros x WHERE x.FacturaId = f.Id AND x.Anulado = 0 AND x.Id <= @c)
    FROM Facturas f WHERE f.Id = @f",
             Db.P("@c", c.Id), Db.P("@f", c.FacturaId)))

@@ -16,10 +16,10 @@ Public Module CobrosRepo
     Private Const SqlCobrado As String = "(SELECT ISNULL(SUM(c.Importe), 0) FROM Cobros c WHERE c.FacturaId = f.Id AND c.Anulado = 0)"
 
     ''' <summary>
-    ''' Approved documents linked through FacturaAsociadaId lower the balance just like payments do.
+    ''' Approved credit notes linked through FacturaAsociadaId lower the balance just like payments do.
     ''' This also relies on alias f.
     ''' </summary>
-    Private Const SqlAcreditado As String = "(SELECT ISNULL(SUM(n.Total), 0) FROM Facturas n WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada')"
+    Private Const SqlAcreditado As String = "(SELECT ISNULL(SUM(n.Total), 0) FROM Facturas n WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada' AND n.TipoCbte IN (3,8,13))"
 
     ''' <summary>
     ''' Builds the visible label. Types 2, 7 and 12 read as debit notes, and the letter comes from

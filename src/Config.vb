@@ -180,8 +180,9 @@ Public Class Configuracion
     ' (creando el emisor si el CUIT ingresado todavía no existe). Los CUITs nuevos quedan activos.
     Private Sub GuardarEmisor()
         If Not EmisoresRepo.Disponible() Then Return
-        ' Nothing is written to Emisor unless at least one issuer key changed in this session.
-        Dim hayEmisor = ClavesEmisor.Any(Function(k) _cambiados.Contains(k))
+        ' Nothing is written to Emisor unless at least one issuer key, or the own-certificate choice,
+        ' changed in this session.
+        Dim hayEmisor = ClavesEmisor.Any(Function(k) _cambiados.Contains(k)) OrElse _cambiados.Contains("CertificadoPropio")
         If Not hayEmisor Then Return
         Dim e = EmisoresRepo.Obtener(_emisorId)
         If e Is Nothing Then

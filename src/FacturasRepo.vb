@@ -92,9 +92,9 @@ Public Module FacturasRepo
 
     ''' <summary> Importe acreditado por notas de crédito aprobadas sobre una factura. </summary>
     Public Function TotalAcreditado(facturaId As Integer) As Decimal
-        ' This sums every approved row pointing at this invoice, whatever its TipoCbte. ISNULL
+        ' Only approved credit notes (types 3, 8 and 13) pointing at this invoice count. ISNULL
         ' turns "no rows" into 0, so CDec never receives DBNull.
-        Return CDec(Db.Escalar("SELECT ISNULL(SUM(Total), 0) FROM Facturas WHERE FacturaAsociadaId = @id AND Estado = 'Aprobada'",
+        Return CDec(Db.Escalar("SELECT ISNULL(SUM(Total), 0) FROM Facturas WHERE FacturaAsociadaId = @id AND Estado = 'Aprobada' AND TipoCbte IN (3,8,13)",
             {Db.P("@id", facturaId)}))
     End Function
 
@@ -141,7 +141,7 @@ Public Module FacturasRepo
         END AS [Período],
         f.Total,
         (SELECT ISNULL(SUM(n.Total), 0) FROM Facturas n
-          WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada') AS Acreditado,
+          WHERE n.FacturaAsociadaId = f.Id AND n.Estado = 'Aprobada' AND n.TipoCbte IN (3,8,13)) AS Acreditado,
         f.CAE,
         f.Estado,
         CASE WHEN f.EmailEnviado IS NULL THEN '' ELSE CONVERT(VARCHAR(16), f.EmailEnviado, 103) END AS [Mail enviado],

@@ -247,9 +247,9 @@ Public Class FrmClienteEditar
             ' The query runs off the UI thread. Code after Await resumes on the UI thread, so the
             ' controls below can be changed.
             d = Await Task.Run(Function() New Padron(cfg).Consultar(cuit))
-            ' No confirmation when automatic or when razón social is empty. Otherwise the user
-            ' must accept the replacement.
-            If automatico OrElse txtRazon.Text.Trim() = "" OrElse
+            ' No confirmation when razón social is still empty (an automatic lookup starts only
+            ' then). Otherwise the user must accept the replacement.
+            If txtRazon.Text.Trim() = "" OrElse
                Ui.Confirmar("Datos en ARCA:" & vbCrLf & vbCrLf & d.RazonSocial & vbCrLf &
                             d.Domicilio & vbCrLf & d.Localidad & vbCrLf & Catalogos.NombreCondicionIva(d.CondicionIva) & vbCrLf & vbCrLf &
                             "¿Reemplazar los datos cargados?", "Padrón ARCA") Then

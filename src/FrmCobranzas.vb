@@ -4,6 +4,8 @@ Public Class FrmCobranzas
     Inherits Form
 
     Private ReadOnly dgv As New DataGridView()
+    ' Negrita de Estado y Saldo: se crea una vez, no en cada celda que se formatea.
+    Private _negrita As Font
     Private ReadOnly dtpDesde As New DateTimePicker() With {.Format = DateTimePickerFormat.Short, .Width = 110}
     Private ReadOnly dtpHasta As New DateTimePicker() With {.Format = DateTimePickerFormat.Short, .Width = 110}
     Private ReadOnly txtBuscar As New TextBox() With {.Width = 200}
@@ -165,6 +167,7 @@ Public Class FrmCobranzas
     Private Sub Formato(sender As Object, e As DataGridViewCellFormattingEventArgs)
         If e.RowIndex < 0 Then Exit Sub
         Dim col = dgv.Columns(e.ColumnIndex).Name
+        If _negrita Is Nothing Then _negrita = New Font(dgv.Font, FontStyle.Bold)
         If col = "Estado" Then
             Select Case CStr(e.Value)
                 Case "Cobrada" : e.CellStyle.ForeColor = Color.FromArgb(20, 128, 74)
@@ -173,9 +176,9 @@ Public Class FrmCobranzas
                 Case Else : e.CellStyle.ForeColor = Ui.ColorAcento
             End Select
             ' Both Estado and Saldo are drawn in bold, based on the grid's own font.
-            e.CellStyle.Font = New Font(dgv.Font, FontStyle.Bold)
+            e.CellStyle.Font = _negrita
         ElseIf col = "Saldo" Then
-            e.CellStyle.Font = New Font(dgv.Font, FontStyle.Bold)
+            e.CellStyle.Font = _negrita
         End If
     End Sub
 

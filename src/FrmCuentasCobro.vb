@@ -43,8 +43,9 @@ Partial Public Class FrmCuentasCobro
     End Sub
 
     Private Sub Guardar()
-        ' Commits the cell still being edited, so its value counts in RowState below.
+        ' Commits the cell still being edited and its row, so its value counts in RowState below.
         dgv.EndEdit()
+        dgv.BindingContext(_tabla).EndCurrentEdit()
         Dim n = 0
         For Each fila As DataRow In _tabla.Rows
             ' Only new or changed rows are sent. Unchanged rows are skipped.

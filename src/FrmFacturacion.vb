@@ -80,19 +80,19 @@ Public Class FrmFacturacion
         Dim fac As New FacturacionService(_cfg)
         Dim fecha = dtpFecha.Value.Date, limite = dtpLimite.Value.Date
 
-        _tabla = New DataTable
-        _tabla.Columns.Add("Facturar", GetType(Boolean))
-        _tabla.Columns.Add("ClienteId", GetType(Integer))
-        _tabla.Columns.Add("Cliente", GetType(String))
-        _tabla.Columns.Add("Se factura como", GetType(String))
-        _tabla.Columns.Add("Frecuencia", GetType(String))
-        _tabla.Columns.Add("Período", GetType(String))
-        _tabla.Columns.Add("Comprobante", GetType(String))
-        _tabla.Columns.Add("Conceptos", GetType(String))
-        _tabla.Columns.Add("Neto", GetType(Decimal))
-        _tabla.Columns.Add("IVA", GetType(Decimal))
-        _tabla.Columns.Add("Total", GetType(Decimal))
-        _tabla.Columns.Add("Observación", GetType(String))
+        Dim tabla As New DataTable
+        tabla.Columns.Add("Facturar", GetType(Boolean))
+        tabla.Columns.Add("ClienteId", GetType(Integer))
+        tabla.Columns.Add("Cliente", GetType(String))
+        tabla.Columns.Add("Se factura como", GetType(String))
+        tabla.Columns.Add("Frecuencia", GetType(String))
+        tabla.Columns.Add("Período", GetType(String))
+        tabla.Columns.Add("Comprobante", GetType(String))
+        tabla.Columns.Add("Conceptos", GetType(String))
+        tabla.Columns.Add("Neto", GetType(Decimal))
+        tabla.Columns.Add("IVA", GetType(Decimal))
+        tabla.Columns.Add("Total", GetType(Decimal))
+        tabla.Columns.Add("Observación", GetType(String))
 
         Dim nombresFr = Catalogos.Frecuencias()
         ' The issuer CUIT is added to the name only when more than one issuer is active, so the
@@ -147,17 +147,17 @@ Public Class FrmFacturacion
 
             ' A frequency not in the catalog is shown as "N meses".
             Dim o = nombresFr.FirstOrDefault(Function(x) CInt(x.Valor) = cli.Frecuencia)
-            _tabla.Rows.Add(ok, cli.Id, cli.RazonSocial,
-                            forDe(cli),
-                            If(o Is Nothing, cli.Frecuencia & " meses", o.Texto),
-                            f.PeriodoTexto, Catalogos.NombreComprobante(f.TipoCbte),
-                            String.Join(" · ", conceptos.Select(Function(i) i.Descripcion & If(i.Mensual, "", " (*)"))),
-                            f.Neto, f.Iva, f.Total, String.Join(" | ", problemas))
+            tabla.Rows.Add(ok, cli.Id, cli.RazonSocial,
+                           forDe(cli),
+                           If(o Is Nothing, cli.Frecuencia & " meses", o.Texto),
+                           f.PeriodoTexto, Catalogos.NombreComprobante(f.TipoCbte),
+                           String.Join(" · ", conceptos.Select(Function(i) i.Descripcion & If(i.Mensual, "", " (*)"))),
+                           f.Neto, f.Iva, f.Total, String.Join(" | ", problemas))
         Next
         ' Checked rows come first, then by client name. ToTable copies the rows in that order into
         ' a new table.
-        _tabla.DefaultView.Sort = "Facturar DESC, Cliente ASC"
-        dgv.DataSource = _tabla.DefaultView.ToTable()
+        tabla.DefaultView.Sort = "Facturar DESC, Cliente ASC"
+        dgv.DataSource = tabla.DefaultView.ToTable()
         ' _tabla must be the bound copy, or Marcar and Seleccionados would edit the discarded
         ' original and the grid would not change.
         _tabla = CType(dgv.DataSource, DataTable)

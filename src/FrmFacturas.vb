@@ -11,6 +11,8 @@ Public Class FrmFacturas
     ''' </summary>
     Private ReadOnly _ids As List(Of Integer)
     Private ReadOnly dgv As New DataGridView
+    ' Negrita de la columna Estado: se crea una vez, no en cada celda que se formatea.
+    Private _negrita As Font
     Private ReadOnly dtpDesde As New DateTimePicker With {.Format = DateTimePickerFormat.Short, .Width = 110}
     Private ReadOnly dtpHasta As New DateTimePicker With {.Format = DateTimePickerFormat.Short, .Width = 110}
     Private ReadOnly txtBuscar As New TextBox With {.Width = 180}
@@ -109,7 +111,8 @@ Public Class FrmFacturas
                 Case "Pendiente" : e.CellStyle.ForeColor = Color.DarkOrange
                 Case Else : e.CellStyle.ForeColor = Color.DarkRed
             End Select
-            e.CellStyle.Font = New Font(dgv.Font, FontStyle.Bold)
+            If _negrita Is Nothing Then _negrita = New Font(dgv.Font, FontStyle.Bold)
+            e.CellStyle.Font = _negrita
         End If
     End Sub
 

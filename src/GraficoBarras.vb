@@ -106,7 +106,7 @@ Public Class GraficoBarras
         If Valores Is Nothing OrElse Valores.Length = 0 Then Exit Sub
         Dim n As Integer = Valores.Length
         ' The scale covers both series, so their bars share one axis.
-        Dim escala As Decimal = EscalaLinda(Math.Max(Valores.Max(), If(Comparacion Is Nothing, CDec(0), Comparacion.Max())))
+        Dim escala As Decimal = EscalaLinda(Math.Max(Valores.Max(), If(Comparacion Is Nothing OrElse Comparacion.Length = 0, CDec(0), Comparacion.Max())))
 
         Const margIzq As Single = 78
         Const margDer As Single = 10

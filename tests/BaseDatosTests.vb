@@ -204,6 +204,16 @@ Public Class BaseDatosTests
             Assert.True(e.Activo AndAlso e.Principal)
             Assert.Equal("pfx " & u, e.CertificadoPassword)
             Assert.StartsWith("enc:", CStr(Db.Escalar("SELECT CertificadoPassword FROM Emisores WHERE Id = @id", Db.P("@id", e.Id))))
+
+            ' Destildar "certificado propio" sin cambiar otro dato del emisor borra el certificado guardado.
+            Dim propio = Configuracion.ParaEmisor(e.Id)
+            propio.Establecer("CertificadoPath", "cert_" & u & ".pfx")
+            propio.Guardar()
+            Dim heredado = Configuracion.ParaEmisor(e.Id)
+            Assert.Equal("1", heredado.Obtener("CertificadoPropio"))
+            heredado.Establecer("CertificadoPropio", "0")
+            heredado.Guardar()
+            Assert.Equal("", EmisoresRepo.Obtener(e.Id).CertificadoPath)
         Finally
             LiberarEmisores()
         End Try
@@ -508,9 +518,11 @@ Public Class BaseDatosTests
                                                .FacturaAsociadaId = fa.Id, .EmisorId = e.Id}, cli, Item("Abono", 1, 300, 21))
             Insertar(New Factura With {.Fecha = #2036-02-21#, .TipoCbte = 13, .Estado = "Rechazada", .FacturaAsociadaId = fa.Id},
                      cli, Item("Abono", 1, 500, 21))
+            Insertar(New Factura With {.Fecha = #2036-02-22#, .TipoCbte = 12, .Estado = "Aprobada", .Cae = CaeNuevo(), .FacturaAsociadaId = fa.Id},
+                     cli, Item("Recargo", 1, 50, 21))
             Dim fb = Insertar(New Factura With {.Fecha = #2036-02-15#, .TipoCbte = 11, .Estado = "Aprobada"}, cli, Item("Abono", 1, 700, 21))
 
-            ' Sólo cuentan las notas aprobadas.
+            ' Sólo cuentan las notas de crédito aprobadas (no la de débito).
             Assert.Equal(300D, FacturasRepo.TotalAcreditado(fa.Id))
             Assert.Equal(0D, FacturasRepo.TotalAcreditado(fb.Id))
 
@@ -667,6 +679,8 @@ Public Class BaseDatosTests
         Dim f = Insertar(New Factura With {.Fecha = #2011-07-01#, .TipoCbte = 11, .Estado = "Aprobada"}, cli, Item("Abono", 1, 1000, 21))
         Insertar(New Factura With {.Fecha = #2011-07-02#, .TipoCbte = 13, .Estado = "Aprobada", .FacturaAsociadaId = f.Id}, cli, Item("Abono", 1, 200, 21))
         Insertar(New Factura With {.Fecha = #2011-07-03#, .TipoCbte = 13, .Estado = "Rechazada", .FacturaAsociadaId = f.Id}, cli, Item("Abono", 1, 300, 21))
+        ' Una nota de débito asociada no baja el saldo de la factura.
+        Insertar(New Factura With {.Fecha = #2011-07-04#, .TipoCbte = 12, .Estado = "Aprobada", .FacturaAsociadaId = f.Id}, cli, Item("Recargo", 1, 150, 21))
         Assert.Equal(800D, CobrosRepo.Saldo(f.Id))
 
         Dim cobro = Function(importe As Decimal) New Cobro With {.FacturaId = f.Id, .Fecha = #2011-07-10#, .Importe = importe}
@@ -723,6 +737,12 @@ Public Class BaseDatosTests
         Assert.Equal({"Tablero B " & u, "Tablero A " & u}, top.Rows.Cast(Of DataRow).Select(Function(x) CStr(x("Cliente"))).ToArray())
         Assert.Equal({2, 1}, top.Rows.Cast(Of DataRow).Select(Function(x) CInt(x("Comprobantes"))).ToArray())
         Assert.Equal({900D, 800D}, top.Rows.Cast(Of DataRow).Select(Function(x) CDec(x("Total"))).ToArray())
+
+        ' El gráfico se dibuja con una comparación vacía.
+        Using grafico As New GraficoBarras With {.Size = New Size(400, 200)}, bmp As New Bitmap(400, 200)
+            grafico.Cargar({"Ene"}, {100D}, {})
+            grafico.DrawToBitmap(bmp, New Rectangle(0, 0, 400, 200))
+        End Using
     End Sub
 
     <Fact>
