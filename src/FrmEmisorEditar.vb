@@ -182,8 +182,10 @@ Public Class FrmEmisorEditar
     End Sub
 
     Private Sub Guardar()
-        ' Commits the cell being edited so its value reaches the bound table before rows are read.
+        ' Commits the cell being edited and its row, so its value reaches the bound table before rows
+        ' are read.
         dgvFantasia.EndEdit()
+        dgvFantasia.BindingContext(_tablaFantasia).EndCurrentEdit()
         Dim cuit As Long
         ' Text that does not parse leaves cuit at 0.
         Long.TryParse(txtCuit.Text.Replace("-", "").Trim(), cuit)
