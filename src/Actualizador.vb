@@ -15,6 +15,9 @@ Public Module Actualizador
         Cursor.Current = Cursors.WaitCursor
         Try
             archivo = Await Task.Run(Function() Consultar())
+        Catch ex As Exception
+            MostrarError(ex)
+            Exit Sub
         Finally
             Cursor.Current = Cursors.Default
         End Try
@@ -55,6 +58,7 @@ Public Module Actualizador
     'Sin descargar nada grande: GET del instalador y leemos fecha y tamaño de los headers.
     Private Function Consultar() As InfoArchivo
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+        Dim fallo As Exception = Nothing
         For Each u In {Afip.UrlServicio(UrlInstalador)}
             Try
                 Dim wr = CType(WebRequest.Create(u), HttpWebRequest)
@@ -78,9 +82,14 @@ Public Module Actualizador
                     wr.Abort()
                     Return info
                 End Using
-            Catch
+            Catch ex As WebException When TypeOf ex.Response Is HttpWebResponse AndAlso
+                                          CType(ex.Response, HttpWebResponse).StatusCode = HttpStatusCode.NotFound
+                'Sin instalador publicado: no hay actualización.
+            Catch ex As Exception
+                fallo = ex
             End Try
         Next
+        If fallo IsNot Nothing Then Throw fallo
         Return Nothing
     End Function
 

@@ -60,8 +60,8 @@ Public Module Afip
             Log("FAULT" & vbCrLf & resp)
             Dim m As String = resp
             Try
-                ' If the body isn't XML, the raw body stays as the message.
-                m = Valor(XDocument.Parse(resp), "faultstring")
+                ' If the body isn't XML or has no faultstring, the raw body stays as the message.
+                m = If(Valor(XDocument.Parse(resp), "faultstring"), resp)
             Catch
             End Try
             Throw New Exception("ARCA respondió con error: " & m, ex)

@@ -587,11 +587,17 @@ Public Class FrmAsistenteArca
         Try
             Dim d = New Padron(cfg).Consultar(cfg.CuitEmisor)
             sb.AppendLine("✓ Consulta de padrón: " & d.RazonSocial)
-        Catch
+        Catch ex As Exception
             passed = False
-            sb.AppendLine("✗ Consulta de padrón: el servicio ""Consulta de Constancia de " &
-                          "Inscripción"" no está vinculado al alias (paso 4). PelbeNia factura igual, " &
-                          "pero no completa los datos del cliente desde el CUIT.")
+            Dim msg = ex.Message & If(ex.InnerException Is Nothing, "", " " & ex.InnerException.Message)
+            If msg.ToLowerInvariant.Contains("no autorizado") OrElse msg.Contains("cms.cert") OrElse
+               msg.ToLowerInvariant.Contains("not authorized") Then
+                sb.AppendLine("✗ Consulta de padrón: el servicio ""Consulta de Constancia de " &
+                              "Inscripción"" no está vinculado al alias (paso 4). PelbeNia factura igual, " &
+                              "pero no completa los datos del cliente desde el CUIT.")
+            Else
+                sb.AppendLine("✗ Consulta de padrón: " & msg)
+            End If
         End Try
 
         sb.AppendLine()

@@ -398,9 +398,10 @@ Public Class FrmFacturacion
 
         Try
             ' Rebuilds the grid so the clients just issued show as already invoiced. A failure
-            ' here is ignored so the WhatsApp and list steps still run.
+            ' here is shown, and the WhatsApp and list steps still run.
             VistaPrevia()
-        Catch
+        Catch ex As Exception
+            Ui.MostrarError(ex)
         End Try
 
         ' Takes every result that has an invoice id, whatever its Estado.
