@@ -338,7 +338,7 @@ Public Class FrmConfiguracion
 
         Dim nota As New Label With {
             .Dock = DockStyle.Bottom, .Height = 40, .ForeColor = Color.DimGray, .Font = New Font("Segoe UI", 9.0!, FontStyle.Italic),
-            .Text = "Plan Free: 1 CUIT · PelbeNia Pro: hasta " & 20 & " CUIT. Cada CUIT puede tener varios nombres de fantasía (uno por actividad); al cargar un cliente elegís con cuál se le factura."}
+            .Text = "Plan Free: 1 CUIT · PelbeNia Pro: hasta " & Licencia.LimiteCuitsPro & " CUIT. Cada CUIT puede tener varios nombres de fantasía (uno por actividad); al cargar un cliente elegís con cuál se le factura."}
 
         ' The grid is added first so it fills what remains; botones, added last, sits at the very
         ' bottom with the note just above it.

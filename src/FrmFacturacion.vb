@@ -278,10 +278,9 @@ Public Class FrmFacturacion
                     Return
                 End Using
             End If
-            ' No quota left ends here. The 20 in the message is fixed text and is not read from
-            ' the license.
+            ' No quota left ends here.
             If restantes <= 0 Then
-                If Not Ui.Confirmar("Llegaste al límite del plan Free (" & 20 & " comprobantes por mes)." & vbCrLf & vbCrLf & "¿Querés ver cómo pasarte a PelbeNia Pro?", "Plan Free") Then Return
+                If Not Ui.Confirmar("Llegaste al límite del plan Free (" & Licencia.LimiteFree & " comprobantes por mes)." & vbCrLf & vbCrLf & "¿Querés ver cómo pasarte a PelbeNia Pro?", "Plan Free") Then Return
                 Using f As New FrmLicencia
                     f.ShowDialog(Me)
                     Return

@@ -76,7 +76,7 @@ Partial Public Class FrmLicencia
             lblDetalle.Text = "Sin límite de comprobantes." & vbCrLf &
                               "Licencia " & e.Codigo & If(e.FechaCompra.HasValue, ", activada el " & e.FechaCompra.Value.ToString("dd/MM/yyyy"), "") &
                               If(e.Email <> "", " (" & e.Email & ")", "") & "." & vbCrLf &
-                              "CUIT registrados en la licencia: " & CStr(Licencia.CuitsPro().Count) & " de " & CStr(20) & "."
+                              "CUIT registrados en la licencia: " & Licencia.CuitsPro().Count & " de " & Licencia.LimiteCuitsPro & "."
             lblUso.Text = ""
             lblPrueba.Text = ""
             barra.Visible = False
@@ -84,10 +84,10 @@ Partial Public Class FrmLicencia
             btnActivar.Text = "Validar licencia"
         Else
             lblPlan.Text = "Plan Free"
-            lblDetalle.Text = "Hasta " & CStr(20) & " comprobantes por mes " &
+            lblDetalle.Text = "Hasta " & Licencia.LimiteFree & " comprobantes por mes " &
                               "(facturas y notas de crédito), desde un solo CUIT, durante el período de prueba. " &
                               "Con PelbeNia Pro emitís sin límites ni vencimiento, desde hasta " &
-                              CStr(20) & " CUIT, con un único pago." &
+                              Licencia.LimiteCuitsPro & " CUIT, con un único pago." &
                               If(e.Aviso <> "", vbCrLf & vbCrLf & "⚠ " & e.Aviso, "")
             barra.Visible = True
             btnComprar.Visible = True
@@ -107,7 +107,7 @@ Partial Public Class FrmLicencia
             lblPrueba.ForeColor = Color.DarkRed
         Else
             If p.Validado Then
-                lblPrueba.Text = "Período de prueba: quedan " & CStr(p.DiasRestantes) & " días" &
+                lblPrueba.Text = "Período de prueba: quedan " & p.DiasRestantes & " días" &
                                  " (hasta el " & p.Vence.Value.ToString("dd/MM/yyyy") & ")."
                 ' Orange once 30 or fewer days remain.
                 lblPrueba.ForeColor = If(p.DiasRestantes <= 30, Color.DarkOrange, Ui.ColorAcento)
@@ -118,12 +118,12 @@ Partial Public Class FrmLicencia
     End Sub
 
     Private Sub MostrarUso(uso As Integer)
-        lblUso.Text = "Este mes: " & CStr(uso) & " de " & CStr(20) & " comprobantes"
-        ' ProgressBar.Value throws above Maximum (20 in the designer), so usage is clamped; with
-        ' 27 invoices the bar stops at 20 while the label still reads "27 de 20".
+        lblUso.Text = "Este mes: " & uso & " de " & Licencia.LimiteFree & " comprobantes"
+        ' ProgressBar.Value throws above Maximum (LimiteFree in the designer), so usage is clamped;
+        ' with 27 invoices the bar stops at 20 while the label still reads "27 de 20".
         barra.Value = Math.Min(barra.Maximum, uso)
         ' Red from 20 invoices up, orange from 16 (80% of 20), black below that.
-        lblUso.ForeColor = If(uso >= 20, Color.DarkRed,
+        lblUso.ForeColor = If(uso >= Licencia.LimiteFree, Color.DarkRed,
                               If(uso >= 16, Color.DarkOrange, Color.Black))
     End Sub
 

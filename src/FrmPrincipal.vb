@@ -216,7 +216,7 @@ Public Class FrmPrincipal
                     parte = "prueba terminada"
                 Else
                     ' Sin prueba vigente.
-                    parte = 20 & " por mes"
+                    parte = Licencia.LimiteFree & " por mes"
                 End If
                 btnLicencia.Text = "Plan Free (" & parte & ")" & vbCrLf & "Pasar a Pro"
                 btnLicencia.BackColor = Color.FromArgb(255, 244, 222)
