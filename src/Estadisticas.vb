@@ -20,7 +20,7 @@ Public Module Estadisticas
     Public Function EsNotaCredito(tipoCbte As Integer) As Boolean
         ' These codes must match the literal (3,8,13) lists in the SQL of this module and in
         ' Signo.
-        Return tipoCbte = 3 OrElse tipoCbte = 8 OrElse tipoCbte = 13
+        Return tipoCbte = Cbte.CreditoA OrElse tipoCbte = Cbte.CreditoB OrElse tipoCbte = Cbte.CreditoC
     End Function
 
     ''' <summary>Totales por mes, en índice 0..11, de un año dado.</summary>

@@ -75,7 +75,7 @@ Public Class Factura
     Public ReadOnly Property EsNotaCredito As Boolean
         Get
             ' Only these three TipoCbte values count as credit notes.
-            Return TipoCbte = 3 OrElse TipoCbte = 8 OrElse TipoCbte = 13
+            Return TipoCbte = Cbte.CreditoA OrElse TipoCbte = Cbte.CreditoB OrElse TipoCbte = Cbte.CreditoC
         End Get
     End Property
     Public Property Items As New List(Of FacturaItem)

@@ -557,7 +557,7 @@ Public Class FrmAsistenteArca
             Dim clienteWsfe As New Wsfe(cfg)
             Wsaa.ObtenerTicket(cfg, "wsfe")
             sb.AppendLine("✓ Autorización para Facturación Electrónica")
-            Dim tipoRef = If(cfg.EmiteFacturaC, 11, 6)  ' 11 = Factura C, 6 = Factura B
+            Dim tipoRef = If(cfg.EmiteFacturaC, Cbte.FacturaC, Cbte.FacturaB)
             ' This only reads the last authorized number for this point of sale and voucher type,
             ' so the test issues nothing.
             Dim ult = clienteWsfe.UltimoAutorizado(cfg.PuntoVenta, tipoRef)

@@ -500,7 +500,7 @@ Public Class FrmConfiguracion
             sb.AppendLine("Autenticación (WSAA): OK — ticket válido hasta " & t.Expiracion.ToString("dd/MM/yyyy HH:mm"))
             ' With EmiteFacturaC only type 11 is queried, otherwise types 1 and 6, each for the
             ' configured PuntoVenta.
-            Dim tipos As Integer() = If(_cfg.EmiteFacturaC, New Integer() {11}, New Integer() {1, 6})
+            Dim tipos As Integer() = If(_cfg.EmiteFacturaC, New Integer() {Cbte.FacturaC}, New Integer() {Cbte.FacturaA, Cbte.FacturaB})
             For Each ct In tipos
                 sb.AppendLine("Último " & Catalogos.NombreComprobante(ct) & " en PV " & _cfg.PuntoVenta &
                               ": " & w.UltimoAutorizado(_cfg.PuntoVenta, ct))

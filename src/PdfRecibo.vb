@@ -11,7 +11,7 @@ Imports PdfSharp.Pdf
 Public Class PdfRecibo
     ''' <summary>
     ''' M is the page margin in points and ANCHO the content width, so the right edge is M + ANCHO =
-    ''' 559 (36 + 523 + 36 = 595, the A4 width). The literal 559 used further down is this edge.
+    ''' 559 (36 + 523 + 36 = 595, the A4 width).
     ''' </summary>
     Private Const M As Double = 36
     Private Const ANCHO As Double = 523
@@ -128,7 +128,7 @@ Public Class PdfRecibo
         If _cfg.Obtener("IngresosBrutos", "") <> "" Then Texto("Ingresos Brutos: " & _cfg.Obtener("IngresosBrutos", ""), fChica, ex, yE, (splitX - ex - 10))
 
         ' Caja RECIBO
-        Dim cx As Double = splitX + 14 : Dim cAnc As Double = 559 - cx - 10
+        Dim cx As Double = splitX + 14 : Dim cAnc As Double = M + ANCHO - cx - 10
         Texto("RECIBO", fTitulo, cx, M + 10, cAnc)
         Texto("Nº " & _c.ReciboNumero.ToString("00000000"), fNegrita, cx, M + 42, cAnc)
         Texto("Fecha: " & _c.Fecha.ToString("dd/MM/yyyy"), fNormal, cx, M + 58, cAnc)
@@ -195,7 +195,7 @@ Public Class PdfRecibo
 
         ' ---------- Firma ----------
         y = Math.Max(y + 50, 640)
-        _gfx.DrawLine(Linea, 339, y, 559, y) : Texto("Firma y aclaración", fChica, 339, y + 4, 220, Cen)
+        _gfx.DrawLine(Linea, 339, y, M + ANCHO, y) : Texto("Firma y aclaración", fChica, 339, y + 4, 220, Cen)
 
         ' ---------- Pie ----------
         _gfx.DrawLine(LineaSuave, M, 800, ANCHO + M, 800)
