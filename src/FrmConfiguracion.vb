@@ -258,10 +258,10 @@ Public Class FrmConfiguracion
             ' the proposal is stored at the next Guardar.
             If c.Clave = "UsarCobranzas" AndAlso val = "" Then val = "0"
             ' Un mensaje vacío (primera entrada) arranca con una propuesta que se puede cambiar.
-            If c.Clave = "MailReciboAsunto" AndAlso val = "" Then val = "Confirmación de pago - {comprobante}"
-            If c.Clave = "MailReciboCuerpo" AndAlso val = "" Then val = "Hola {cliente}:" & vbCrLf & vbCrLf & "Te confirmamos que se acreditó tu pago de {importe} del {fecha} ({forma}), correspondiente a {comprobante}." & vbCrLf & "{saldo}" & vbCrLf & "{adjunto}" & vbCrLf & vbCrLf & "¡Muchas gracias!" & vbCrLf & "{empresa}"
+            If c.Clave = "MailReciboAsunto" AndAlso val = "" Then val = CobranzaService.AsuntoReciboDefecto
+            If c.Clave = "MailReciboCuerpo" AndAlso val = "" Then val = CobranzaService.CuerpoReciboDefecto
             If c.Clave = "WhatsappModo" AndAlso val = "" Then val = "DESKTOP"
-            If c.Clave = "WhatsappMensaje" AndAlso val = "" Then val = "Hola {cliente}! Te envío la {comprobante} del período {periodo} por {total}, con vencimiento el {vencimiento}." & vbCrLf & "Cualquier consulta, avisame. ¡Gracias!" & vbCrLf & "{empresa}"
+            If c.Clave = "WhatsappMensaje" AndAlso val = "" Then val = WhatsappService.MensajeDefecto
             Select Case c.Tipo
                 Case "combo"
                     Dim cbo = Ui.Combo(c.Opciones)

@@ -32,7 +32,7 @@ Public Class Wsfe
 
     Private Function Llamar(metodo As String, cuerpo As String, Optional conAuth As Boolean = True) As XDocument
         Dim sb As New StringBuilder()
-        sb.Append("<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:ar=""http://ar.gov.afip.dif.FEV1/"">")
+        sb.Append("<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:ar=""" & NS & """>")
         ' The method name is both the body element and the SOAPAction suffix, so both must use the
         ' same spelling.
         sb.Append("<soap:Header/><soap:Body><ar:" & metodo & ">")
