@@ -212,7 +212,7 @@ Public Module CobrosRepo
 
     Public Function OpcionesCuentas() As List(Of Opcion)
         ' The first option has value 0 and means no account. Only active accounts follow it.
-        Dim lista As New List(Of Opcion) From {New Opcion(CObj(0), "(sin especificar)")}
+        Dim lista As New List(Of Opcion) From {New Opcion(0, "(sin especificar)")}
         For Each r As DataRow In Cuentas(True).Rows
             lista.Add(New Opcion(CInt(r("Id")), CStr(r("Nombre"))))
         Next

@@ -221,7 +221,7 @@ Public Class Configuracion
             e.CertificadoPassword = ""
         End If
         ' A CUIT saved without a razón social gets a name such as "CUIT 20111111112".
-        If String.IsNullOrWhiteSpace(e.RazonSocial) Then e.RazonSocial = "CUIT " & CStr(e.Cuit)
+        If String.IsNullOrWhiteSpace(e.RazonSocial) Then e.RazonSocial = "CUIT " & e.Cuit
         _emisorId = EmisoresRepo.Guardar(e)
         _v("EmisorId") = _emisorId.ToString()
     End Sub
@@ -408,7 +408,7 @@ Public Module InstaladorBase
             cn.ChangeDatabase(bd)
             ' The version is stamped only after every batch succeeded. If a batch throws, the old
             ' version stays, and the next start resumes from the first pending script.
-            EjecutarEn(cn, "MERGE Configuracion AS t USING (SELECT 'VersionBase' AS Clave, N'" & CStr(Scripts.Length) & "' AS Valor) AS s ON t.Clave = s.Clave" &
+            EjecutarEn(cn, "MERGE Configuracion AS t USING (SELECT 'VersionBase' AS Clave, N'" & Scripts.Length & "' AS Valor) AS s ON t.Clave = s.Clave" &
                     " WHEN MATCHED THEN UPDATE SET Valor = s.Valor" &
                     " WHEN NOT MATCHED THEN INSERT (Clave, Valor) VALUES (s.Clave, s.Valor);")
         End Using

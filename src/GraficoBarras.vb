@@ -106,7 +106,7 @@ Public Class GraficoBarras
         If Valores Is Nothing OrElse Valores.Length = 0 Then Exit Sub
         Dim n As Integer = Valores.Length
         ' The scale covers both series, so their bars share one axis.
-        Dim escala As Decimal = EscalaLinda(Math.Max(Valores.Max(), If(Comparacion Is Nothing OrElse Comparacion.Length = 0, CDec(0), Comparacion.Max())))
+        Dim escala As Decimal = EscalaLinda(Math.Max(Valores.Max(), If(Comparacion Is Nothing OrElse Comparacion.Length = 0, 0D, Comparacion.Max())))
 
         Const margIzq As Single = 78
         Const margDer As Single = 10
@@ -145,7 +145,7 @@ Public Class GraficoBarras
                 Dim cx As Single = area.Left + dx * (i + 0.5!)
                 If conComp Then
                     ' Negative amounts draw as zero-height bars.
-                    Dim altC As Single = CSng(Math.Max(CDec(0), Comparacion(i)) / escala) * area.Height
+                    Dim altC As Single = CSng(Math.Max(0D, Comparacion(i)) / escala) * area.Height
                     Dim rC As New RectangleF(cx - anchoBar - 1, area.Bottom - altC, anchoBar, altC)
                     Using sw As New SolidBrush(ColComp) : g.FillRectangle(sw, rC) : End Using
                     ' Hover zones span the full plot height, so short or zero bars still show
@@ -153,7 +153,7 @@ Public Class GraficoBarras
                     _zonas.Add(Tuple.Create(New RectangleF(rC.X, area.Top, rC.Width, area.Height),
                         Etiquetas(i) & " " & NombreComparacion & ": " & Ui.Moneda(Comparacion(i))))
                 End If
-                Dim alt As Single = CSng(Math.Max(CDec(0), Valores(i)) / escala) * area.Height
+                Dim alt As Single = CSng(Math.Max(0D, Valores(i)) / escala) * area.Height
                 ' With a comparison, that bar sits left of the slot center and the main bar sits
                 ' right, with a 2 px gap between them.
                 Dim x0 As Single = If(conComp, cx + 1, cx - anchoBar / 2)
