@@ -172,14 +172,14 @@ Public Class FrmConfiguracion
                                           .DialogResult = DialogResult.Cancel, .Margin = New Padding(4)}
         ' Esc triggers Cerrar, whose DialogResult is Cancel.
         CancelButton = btnCerrar
-        Dim plc = Ui.PanelBotones(btnCerrar, btnGuardar)
-        plc.BackColor = Color.FromArgb(242, 246, 251)
+        Dim barraBotones = Ui.PanelBotones(btnCerrar, btnGuardar)
+        barraBotones.BackColor = Color.FromArgb(242, 246, 251)
 
-        ' The Fill panel is added first so it takes only the space left by colNav and plc, which
-        ' are added after it.
+        ' The Fill panel is added first so it takes only the space left by colNav and barraBotones,
+        ' which are added after it.
         Controls.Add(derecha)
         Controls.Add(colNav)
-        Controls.Add(plc)
+        Controls.Add(barraBotones)
 
         ' This must run after every section is built: it looks up "MailModo" in _controles and
         ' returns without doing anything if the combo is not there yet.
@@ -272,17 +272,17 @@ Public Class FrmConfiguracion
                     If c.Clave = "MailModo" Then AddHandler cbo.SelectedIndexChanged, AddressOf ActualizarModoMail
                     Ui.Fila(tbl, c.Etiqueta, cbo)
                 Case "archivo", "carpeta"
-                    Dim grupo = New TextBox With {.Text = val, .Dock = DockStyle.Fill}
+                    Dim txtRuta = New TextBox With {.Text = val, .Dock = DockStyle.Fill}
                     Dim btn As New Button With {.Text = "...", .Width = 34, .Dock = DockStyle.Right}
                     Dim cont As New Panel With {.Height = 26}
-                    cont.Controls.Add(grupo)
+                    cont.Controls.Add(txtRuta)
                     cont.Controls.Add(btn)
                     Dim esCarpeta = (c.Tipo = "carpeta")
                     ' The filter is copied to a local so the click handler keeps this field's
                     ' value.
-                    Dim c_filtro = c.Filtro
-                    AddHandler btn.Click, Sub() Examinar(grupo, esCarpeta, c_filtro)
-                    _controles(c.Clave) = grupo
+                    Dim filtro = c.Filtro
+                    AddHandler btn.Click, Sub() Examinar(txtRuta, esCarpeta, filtro)
+                    _controles(c.Clave) = txtRuta
                     Ui.Fila(tbl, c.Etiqueta, cont)
                 Case Else
                     Dim tb As New TextBox With {.Text = val}

@@ -99,10 +99,10 @@ Public Class FrmFacturacion
         ' column can tell them apart.
         Dim verFantasia = EmisoresRepo.CantidadActivos() > 1
         ' One lookup per issuer and fantasy-name pair, not one per client.
-        Dim cacheFor As New Dictionary(Of String, String)
-        Dim forDe = Function(cli As Cliente) As String
+        Dim cacheComo As New Dictionary(Of String, String)
+        Dim facturaComo = Function(cli As Cliente) As String
                         Dim k = cli.EmisorId & "|" & cli.FantasiaId
-                        If Not cacheFor.ContainsKey(k) Then
+                        If Not cacheComo.ContainsKey(k) Then
                             ' A client whose issuer is not found is shown under the main issuer.
                             Dim emi = If(EmisoresRepo.Obtener(cli.EmisorId), EmisoresRepo.Principal())
                             Dim fan = EmisoresRepo.ObtenerFantasia(cli.FantasiaId)
@@ -110,9 +110,9 @@ Public Class FrmFacturacion
                             ' text is empty.
                             Dim t = If(fan IsNot Nothing, fan.Nombre, If(emi Is Nothing, "", emi.RazonSocial))
                             If verFantasia AndAlso emi IsNot Nothing Then t &= " (" & Catalogos.FormatearCuit(emi.Cuit) & ")"
-                            cacheFor(k) = t
+                            cacheComo(k) = t
                         End If
-                        Return cacheFor(k)
+                        Return cacheComo(k)
                     End Function
 
         For Each cli In ClientesRepo.ListarConItems()
@@ -148,7 +148,7 @@ Public Class FrmFacturacion
             ' A frequency not in the catalog is shown as "N meses".
             Dim o = nombresFr.FirstOrDefault(Function(x) CInt(x.Valor) = cli.Frecuencia)
             tabla.Rows.Add(ok, cli.Id, cli.RazonSocial,
-                           forDe(cli),
+                           facturaComo(cli),
                            If(o Is Nothing, cli.Frecuencia & " meses", o.Texto),
                            f.PeriodoTexto, Catalogos.NombreComprobante(f.TipoCbte),
                            String.Join(" · ", conceptos.Select(Function(i) i.Descripcion & If(i.Mensual, "", " (*)"))),

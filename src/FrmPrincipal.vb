@@ -61,7 +61,7 @@ Public Class FrmPrincipal
         ' length.
         lblVersion.LinkArea = New LinkArea(partePrefijo.Length, "www.desarrollos.example".Length)
         AddHandler lblVersion.LinkClicked,
-            Sub(o2, ev2) AbrirSitio()
+            Sub(s, e) AbrirSitio()
 
         ' Docking lays out the last-added control first. So the version bar sits at the very
         ' bottom, the status bar above it, the logo on the left, and the grid, added first, takes
