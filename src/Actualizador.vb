@@ -77,8 +77,8 @@ Public Module Actualizador
 
                     Dim info As New InfoArchivo With {.Url = r.ResponseUri.ToString(),
                                                       .Tamanio = r.ContentLength}
-                    Dim mod_ = r.Headers("Last-Modified")
-                    If Not String.IsNullOrEmpty(mod_) Then info.Fecha = r.LastModified
+                    Dim modificado = r.Headers("Last-Modified")
+                    If Not String.IsNullOrEmpty(modificado) Then info.Fecha = r.LastModified
                     wr.Abort()
                     Return info
                 End Using

@@ -7,15 +7,15 @@ Public Module Der
     Public Function DerTlv(etiqueta As Byte, contenido As Byte()) As Byte()
         ' Short form below 128 is a single length byte. Otherwise the lengths are big-endian bytes
         ' after 0x80 or'ed with their count, so 300 becomes 82 01 2C.
-        Dim long_ As Integer = contenido.Length
+        Dim largo As Integer = contenido.Length
         Dim lbytes As Byte()
-        If long_ < 128 Then
-            lbytes = New Byte() {CByte(long_)}
+        If largo < 128 Then
+            lbytes = New Byte() {CByte(largo)}
         Else
             Dim lst As New List(Of Byte)
-            While long_ > 0
-                lst.Insert(0, CByte(long_ And 255))
-                long_ >>= 8
+            While largo > 0
+                lst.Insert(0, CByte(largo And 255))
+                largo >>= 8
             End While
             lst.Insert(0, CByte(&H80 Or lst.Count))
             lbytes = lst.ToArray()

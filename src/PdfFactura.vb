@@ -159,16 +159,16 @@ Public Class PdfFactura
         Dim cols = Columnas()
         Dim filas As New List(Of FilaPdf)
         For Each it In _f.Items
-            Dim pu = it.PrecioUnitario, sub_ = it.Subtotal
+            Dim pu = it.PrecioUnitario, subtotal = it.Subtotal
             ' Letra B: importes con IVA incluido (mismos criterios que Neto).
             If _f.Letra = "B" Then
                 ' Letter B rows show prices with VAT, rounded half away from zero to cents, e.g.
                 ' 33.33 at 21% is 40.3293, printed as 40.33.
                 pu = Math.Round(pu * (1D + it.AlicuotaIva / 100D), 2, MidpointRounding.AwayFromZero)
-                sub_ = Math.Round(sub_ * (1D + it.AlicuotaIva / 100D), 2, MidpointRounding.AwayFromZero)
+                subtotal = Math.Round(subtotal * (1D + it.AlicuotaIva / 100D), 2, MidpointRounding.AwayFromZero)
             End If
             filas.Add(New FilaPdf With {.Cantidad = it.Cantidad, .Precio = pu,
-                                        .Alicuota = it.AlicuotaIva, .Subtotal = sub_,
+                                        .Alicuota = it.AlicuotaIva, .Subtotal = subtotal,
                                         .Lineas = Envolver(it.Descripcion, fNormal, cols(1) - cols(0) - 12)})
         Next
 

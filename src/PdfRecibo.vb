@@ -50,10 +50,10 @@ Public Class PdfRecibo
         ' file name and the e-mail.
         Dim doc As New PdfDocument() : doc.Info.Title = "Recibo " & c.ReciboNumero.ToString("00000000")
         Dim page As PdfPage = doc.AddPage() : page.Size = PageSize.A4
-        Dim g As New PdfRecibo(cfg, c, f, saldoDespues)
+        Dim recibo As New PdfRecibo(cfg, c, f, saldoDespues)
         Using gfx As XGraphics = XGraphics.FromPdfPage(page)
-            g._gfx = gfx
-            g.Dibujar()
+            recibo._gfx = gfx
+            recibo.Dibujar()
         End Using
         ' Creates the month folder when it does not exist yet, so Save has a directory to write
         ' into.
@@ -106,7 +106,7 @@ Public Class PdfRecibo
         Dim splitX As Double = 339.34
         _gfx.DrawLine(Linea, splitX, yCab, splitX, yCab + altoCab)
 
-        Dim ex As Double = 48 : Dim yE As Double = yCab + 10
+        Dim xE As Double = 48 : Dim yE As Double = yCab + 10
         Dim logo As String = _cfg.Obtener("LogoPath", "")
         If logo <> "" AndAlso System.IO.File.Exists(logo) Then
             Try
@@ -114,18 +114,18 @@ Public Class PdfRecibo
                     ' Fits the logo inside 150 x 40 points keeping its proportions. For example,
                     ' 300 x 60 gives min(0.5, 0.667) = 0.5, so it is drawn at 150 x 30.
                     Dim esc As Double = Math.Min(150.0 / img.PointWidth, 40.0 / img.PointHeight)
-                    _gfx.DrawImage(img, ex, yE, img.PointWidth * esc, img.PointHeight * esc)
+                    _gfx.DrawImage(img, xE, yE, img.PointWidth * esc, img.PointHeight * esc)
                     yE += img.PointHeight * esc + 6
                 End Using
             Catch : End Try
         End If
-        Texto(_cfg.NombreComercial, fEmisor, ex, yE, (splitX - ex - 10)) : yE += 18
+        Texto(_cfg.NombreComercial, fEmisor, xE, yE, (splitX - xE - 10)) : yE += 18
         ' The legal name is printed only when it differs from the trade name, so the same name is
         ' not shown twice.
-        If _cfg.NombreComercial <> _cfg.Obtener("RazonSocialEmisor", "") Then Texto(_cfg.Obtener("RazonSocialEmisor", ""), fChica, ex, yE, (splitX - ex - 10)) : yE += 11
-        Texto(_cfg.Obtener("DomicilioEmisor", ""), fChica, ex, yE, (splitX - ex - 10)) : yE += 11
-        Texto("CUIT: " & FormatearCuit(_cfg.CuitEmisor) & "  ·  " & NombreCondicionEmisor(_cfg.CondicionIvaEmisor), fChica, ex, yE, (splitX - ex - 10)) : yE += 11
-        If _cfg.Obtener("IngresosBrutos", "") <> "" Then Texto("Ingresos Brutos: " & _cfg.Obtener("IngresosBrutos", ""), fChica, ex, yE, (splitX - ex - 10))
+        If _cfg.NombreComercial <> _cfg.Obtener("RazonSocialEmisor", "") Then Texto(_cfg.Obtener("RazonSocialEmisor", ""), fChica, xE, yE, (splitX - xE - 10)) : yE += 11
+        Texto(_cfg.Obtener("DomicilioEmisor", ""), fChica, xE, yE, (splitX - xE - 10)) : yE += 11
+        Texto("CUIT: " & FormatearCuit(_cfg.CuitEmisor) & "  ·  " & NombreCondicionEmisor(_cfg.CondicionIvaEmisor), fChica, xE, yE, (splitX - xE - 10)) : yE += 11
+        If _cfg.Obtener("IngresosBrutos", "") <> "" Then Texto("Ingresos Brutos: " & _cfg.Obtener("IngresosBrutos", ""), fChica, xE, yE, (splitX - xE - 10))
 
         ' Caja RECIBO
         Dim cx As Double = splitX + 14 : Dim cAnc As Double = M + ANCHO - cx - 10
@@ -163,12 +163,12 @@ Public Class PdfRecibo
         Dim numFact As String = NombreComprobante(_f.TipoCbte) & " " & _f.PtoVta.ToString("00000") & "-" & _f.Numero.ToString("00000000")
         ' A balance of 0.009 or less, including a negative one, counts as paid in full. Plantilla
         ' uses the same threshold.
-        Dim pagaDe As Boolean = _saldoDespues <= 0.009D
-        Dim texPago As String = If(pagaDe, "Pago total", "Pago parcial")
+        Dim pagoTotal As Boolean = _saldoDespues <= 0.009D
+        Dim texPago As String = If(pagoTotal, "Pago total", "Pago parcial")
         Texto("En concepto de:", fNegrita, M, y, 200)
         Dim concepto As String = texPago & " de " & numFact & " del " & _f.Fecha.ToString("dd/MM/yyyy") & " por " & Ui.Moneda(_f.Total) & If(_f.Cae <> "", " (CAE " & _f.Cae & ")", "") & "."
         y = Parrafo(concepto, fNormal, M, y + 15, ANCHO)
-        If Not pagaDe Then y = Parrafo("Saldo pendiente de la factura después de este pago: " & Ui.Moneda(_saldoDespues) & ".", fNormal, M, y + 2, ANCHO) Else y = Parrafo("La factura queda totalmente cancelada.", fNormal, M, y + 2, ANCHO)
+        If Not pagoTotal Then y = Parrafo("Saldo pendiente de la factura después de este pago: " & Ui.Moneda(_saldoDespues) & ".", fNormal, M, y + 2, ANCHO) Else y = Parrafo("La factura queda totalmente cancelada.", fNormal, M, y + 2, ANCHO)
         y += 12
 
         ' ---------- Datos de la operación (forma, cuenta, banco, nº, fecha) ----------
